@@ -1,0 +1,136 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.IO;
+using System.Runtime.InteropServices;
+using System.Globalization;
+
+namespace CopyFiles
+{
+    static class Helper
+    {
+        [DllImport("msvcrt.dll", CallingConvention = CallingConvention.Cdecl)]
+        public static extern int memcmp(byte[] b1, byte[] b2, long count);
+
+        /// <summary>
+        /// Expects the stream to hold fixed-size records sorted in memcmp byte order, each as long
+        /// as value. Returns the record index of a match, or -1.
+        /// </summary>
+        public static int BinarySearch(Stream stream, byte[] value)
+        {
+            {
+                long i1_length = stream.Length;
+
+                int i1_value_size;
+                int i1_keys_count;
+                int i1_pointer;
+                int i1_current_value;
+                int comparison;
+                int i1_item1_pointer;
+                byte[] item1;
+
+                i1_value_size = value.Length;
+                // Any trailing bytes shorter than one record are dropped. For example, a 100-byte
+                // stream with 16-byte values gives 6 keys.
+                i1_keys_count = (int)(i1_length / i1_value_size);
+                i1_pointer = 0;
+                item1 = new byte[i1_value_size];
+                
+
+                // The range is inclusive at both ends.
+                while (i1_pointer <= i1_keys_count)
+                {
+                    i1_current_value = (i1_pointer + i1_keys_count) / 2;
+                    // The position is computed in int, so it is capped by int range before
+                    // widening to long.
+                    i1_item1_pointer = i1_current_value * i1_value_size;
+
+                    // Read from disk.
+                    stream.Position = (long)i1_item1_pointer;
+                    stream.Read(item1, 0, i1_value_size);
+
+                    // memcmp compares unsigned bytes, so the sort order of the records must be
+                    // unsigned and lexicographic to match.
+                    comparison = memcmp(value, item1, i1_value_size);
+                    if (comparison == 0)
+                    {
+                        return i1_current_value;
+                    }
+                    else if (comparison < 0)
+                    {
+                        // The value sorts before this record, so the search continues in the lower
+                        // half.
+                        i1_keys_count = i1_current_value - 1;
+                    }
+                    else
+                    {
+                        i1_pointer = i1_current_value + 1;
+                    }
+                }
+
+                return -1; // value not found.
+            }
+        }
+
+        /// <summary>
+        /// The length check runs first so memcmp never reads past the shorter array.
+        /// </summary>
+        public static bool ByteArrayCompare(byte[] b1, byte[] b2)
+        {
+            return b1.Length == b2.Length && memcmp(b1, b2, b1.Length) == 0;
+        }
+
+        public class ByteArrayComparer : IComparer<byte[]>
+        {
+            public static ByteArrayComparer Singleton = new ByteArrayComparer();
+            public int Compare(byte[] x, byte[] y)
+            {
+                return DefaultCompare(x, y);
+            }
+
+            /// <summary>
+            /// Shorter arrays always sort first, and content is compared only when the lengths are
+            /// equal. For example, {9} sorts before {0,0}.
+            /// </summary>
+            public static int DefaultCompare(byte[] x, byte[] y)
+            {
+                if (x.Length > y.Length)
+                {
+                    return 1;
+                }
+                else if (x.Length < y.Length)
+                {
+                    return -1;
+                }
+                else
+                    return memcmp(x, y, x.Length);
+            }
+        }
+
+        /// <summary>
+        /// Parses two characters per byte, with no 0x prefix or separators. An empty string gives
+        /// an empty array, and an odd length throws before anything is parsed.
+        /// </summary>
+        public static byte[] ConvertHexStringToByteArray(string hexString)
+        {
+            int NumberChars = hexString.Length;
+            if (NumberChars % 2 != 0)
+            {
+                throw new ArgumentException("Hex string must have an even number of digits");
+            }
+
+            int numberOfBytes = NumberChars / 2;
+            byte[] bytes = new byte[numberOfBytes];
+            for (int i = 0, j = 0; i != numberOfBytes; j += 2)
+            {
+
+                string sToParse = hexString.Substring(j, 2);
+                // InvariantCulture and HexNumber accept both upper and lower case digits. Anything
+                // else makes byte.Parse throw.
+                bytes[i] = byte.Parse(sToParse, NumberStyles.HexNumber, CultureInfo.InvariantCulture);
+                i++;
+            }
+            return bytes;
+        }
+    }
+}
