@@ -8,7 +8,7 @@ using System.IO;
 using System.Collections;
 using System.Security.Cryptography;
 using CopyFiles;
-using CopyFiles.Helper;
+using static CopyFiles.Helper;
 
 public class MainForm : Form
 {

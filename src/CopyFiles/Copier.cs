@@ -284,8 +284,9 @@ namespace CopyFiles
                 if(pathAndSearchPatterns.Length <= min)
                     return true;
 
-                foreach (string pattern in pathAndSearchPatterns)
+                for (int i = min; i < pathAndSearchPatterns.Length; i++)
                 {
+                    string pattern = pathAndSearchPatterns[i];
                     if (!string.IsNullOrEmpty(pattern) && Copier.Like(p.Trim(), pattern.Trim()))
                     {
                         return true;

@@ -7,13 +7,8 @@ namespace CopyFiles
     /// Thin wrapper over Helper.ConvertHexStringToByteArray, so it has the same even-length and
     /// digit rules.
     /// </summary>
-    public class HexConverter
+    public partial class HexConverter
     {
-        static public byte[] Convert(string from)
-        {
-            return Helper.ConvertHexStringToByteArray(from);
-        }
-
         public object StringToField(string from)
         {
             return Helper.ConvertHexStringToByteArray(from);

@@ -7,7 +7,7 @@ namespace CopyFiles
     /// <summary>
     /// Turns the text of the MD5 list into byte keys for lookup.
     /// </summary>
-    public static class HexConverter
+    public partial class HexConverter
     {
         /// <summary>
         /// Convert valid hexadecimal string to byte array.
@@ -17,7 +17,7 @@ namespace CopyFiles
         public static byte[] Convert(string hexadecimalString)
         {
 
-            return Helper.Convert(hexadecimalString);
+            return Helper.ConvertHexStringToByteArray(hexadecimalString);
         }
     }
 } 

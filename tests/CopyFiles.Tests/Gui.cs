@@ -1,0 +1,75 @@
+using System;
+using System.IO;
+using System.Linq;
+using System.Threading;
+using System.Windows.Forms;
+using CopyFiles;
+using Xunit;
+
+// The windows share one message loop thread and one working folder.
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
+namespace CopyFiles.Tests
+{
+    /// <summary>
+    /// An owner window on a thread of its own, as the program's window runs, and a user who
+    /// answers Search Patterns with its OK button.
+    /// </summary>
+    static class Gui
+    {
+        static Form owner;
+
+        public static Form Owner
+        {
+            get
+            {
+                if (owner == null)
+                {
+                    ManualResetEvent shown = new ManualResetEvent(false);
+                    Thread thread = new Thread(() =>
+                    {
+                        Form form = new Form();
+                        form.Shown += (s, e) => { owner = form; shown.Set(); };
+                        Application.Run(form);
+                    });
+                    thread.IsBackground = true;
+                    thread.SetApartmentState(ApartmentState.STA);
+                    thread.Start();
+                    shown.WaitOne();
+                }
+                return owner;
+            }
+        }
+
+        public static string NewFolder()
+        {
+            string folder = Path.Combine(Path.GetTempPath(), "copyfiles-" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(folder);
+            return folder;
+        }
+
+        /// <summary>
+        /// Runs the copy as the window does and presses OK in Search Patterns when it opens.
+        /// </summary>
+        public static void Copy(Copier.operationTracker tracker)
+        {
+            Thread user = new Thread(() =>
+            {
+                while (true)
+                {
+                    Form dialog = Application.OpenForms.OfType<ExtensionsForm>().FirstOrDefault(f => f.Visible);
+                    if (dialog != null)
+                    {
+                        dialog.Invoke(new MethodInvoker(() => ((Button)dialog.Controls["okButton"]).PerformClick()));
+                        return;
+                    }
+                    Thread.Sleep(50);
+                }
+            });
+            user.IsBackground = true;
+            user.Start();
+            Copier.copyFiles(tracker, Owner);
+            Assert.True(user.Join(5000), "Search Patterns was not shown");
+        }
+    }
+}
