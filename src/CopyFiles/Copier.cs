@@ -21,11 +21,11 @@ namespace CopyFiles
     public class Copier
     {
         /// <summary>
-        /// The tracker is passed as the callback data, and the cancel flag is passed by reference,
-        /// so setting tracker._cancel while a copy runs asks the system to abort it.
+        /// The tracker is passed as the callback data, in a GCHandle, and the cancel flag is
+        /// passed by reference; the callback aborts the copy once the tracker is cancelled.
         /// </summary>
         [DllImport("kernel32.dll", SetLastError = true, CharSet = CharSet.Unicode)]
-        static extern bool CopyFileExW(string ExistingFileName, string NewFileName, CopyProgressRoutine ProgressRoutine, operationTracker tracker, ref bool Cancel,  uint CopyFlags);
+        static extern bool CopyFileExW(string ExistingFileName, string NewFileName, CopyProgressRoutine ProgressRoutine, IntPtr tracker, ref bool Cancel,  uint CopyFlags);
 
         /// <summary>
         /// The signature must match the native progress routine; the extra tracker argument
@@ -40,7 +40,7 @@ namespace CopyFiles
             uint dwCallbackReason,
             IntPtr hSourceFile,
             IntPtr hDestinationFile,
-            operationTracker tracker);
+            IntPtr tracker);
 
         const uint COPY_FILE_ALLOW_DECRYPTED_DESTINATION = 0x00000008;
         const uint COPY_FILE_FAIL_IF_EXISTS = 0x00000001;
@@ -828,7 +828,9 @@ namespace CopyFiles
                                             // overwritten. Long-path forms allow paths beyond the
                                             // usual length limit, and the cancel flag is passed by
                                             // reference.
-                                            copySuccess = CopyFileExW(FileSystem.Path.toLongPath(info.FullName), FileSystem.Path.toLongPath(targetFileName), copyFileExWCallback, tracker, ref tracker._cancel, COPY_FILE_FAIL_IF_EXISTS);
+                                            GCHandle trackerHandle = GCHandle.Alloc(tracker);
+                                            copySuccess = CopyFileExW(FileSystem.Path.toLongPath(info.FullName), FileSystem.Path.toLongPath(targetFileName), copyFileExWCallback, GCHandle.ToIntPtr(trackerHandle), ref tracker._cancel, COPY_FILE_FAIL_IF_EXISTS);
+                                            trackerHandle.Free();
 
                                             if (!copySuccess)
                                                 throw new Win32Exception();
@@ -1124,10 +1126,10 @@ namespace CopyFiles
             uint dwCallbackReason,
             IntPtr hSourceFile,
             IntPtr hDestinationFile,
-            operationTracker tracker
+            IntPtr tracker
         )
         {
-            if (tracker.cancel)
+            if (((operationTracker)GCHandle.FromIntPtr(tracker).Target).cancel)
                 return PROGRESS_CANCEL; //cancel
 
             return PROGRESS_CONTINUE;

@@ -80,12 +80,12 @@ namespace CopyFiles.Tests
             Copier.operationTracker tracker = new Copier.operationTracker { md5SourcePath = list };
 
             tracker.loadMD5List();
-            Assert.Equal(1, tracker.md5SourceList.Count);
+            Assert.Single(tracker.md5SourceList);
             Assert.True(tracker.md5SourceList.ContainsKey(Helper.ConvertHexStringToByteArray("0123456789abcdef0123456789abcdef")));
 
             tracker.md5SourcePath = list + ".missing";
             Assert.Throws<ArgumentException>(() => tracker.loadMD5List());
-            Assert.Equal(0, tracker.md5SourceList.Count);
+            Assert.Empty(tracker.md5SourceList);
         }
 
         [Fact]
