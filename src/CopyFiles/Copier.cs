@@ -102,9 +102,9 @@ namespace CopyFiles
             public long filesHashedSize = 0;
             public long filesFoundSize = 0;
 
-            public string[] excludeFileExtensions;
+            public string[] excludeFileExtensions = new string[0];
 
-            public string[] sourcePaths;
+            public string[] sourcePaths = new string[0];
             public string targetPath;
             public string logPath;
             public bool useDateFilter;

@@ -65,10 +65,12 @@ namespace CopyFiles
                       .Add("startdate:", (v) =>
                       {
                           tracker.startDate = DateTime.Parse(v);
+                          tracker.useDateFilter = true;
                       })
                       .Add("enddate:", (v) =>
                       {
                           tracker.endDate = DateTime.Parse(v);
+                          tracker.useDateFilter = true;
                       }).Add("config:", (v) =>
                       {
                           if (v != null)

@@ -12,6 +12,8 @@ namespace DalviRix.Common.Util
     public class CustomThreadPool
     {
         private readonly Queue<KeyValuePair<WaitCallback, object>> queue = new Queue<KeyValuePair<WaitCallback, object>>();
+        // A Semaphore, not Monitor.Wait: Mono's Environment.Exit hangs on threads in Monitor.Wait.
+        private readonly Semaphore queued = new Semaphore(0, int.MaxValue);
 
         public CustomThreadPool(int threadCount)
         {
@@ -26,23 +28,18 @@ namespace DalviRix.Common.Util
         public void QueueUserWorkItem(WaitCallback callback, object state)
         {
             lock (queue)
-            {
                 queue.Enqueue(new KeyValuePair<WaitCallback, object>(callback, state));
-                Monitor.Pulse(queue);
-            }
+            queued.Release();
         }
 
         private void Work()
         {
             while (true)
             {
+                queued.WaitOne();
                 KeyValuePair<WaitCallback, object> item;
                 lock (queue)
-                {
-                    while (queue.Count == 0)
-                        Monitor.Wait(queue);
                     item = queue.Dequeue();
-                }
                 item.Key(item.Value);
             }
         }

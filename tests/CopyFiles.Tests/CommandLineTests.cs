@@ -1,0 +1,71 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using Xunit;
+
+namespace CopyFiles.Tests
+{
+    /// <summary>
+    /// Runs the built CopyFiles.exe under Mono as a user does; Main ends with Environment.Exit.
+    /// </summary>
+    public class CommandLineTests
+    {
+        static Process Start(string folder, string arguments)
+        {
+            ProcessStartInfo start = new ProcessStartInfo("mono", "\"" + Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CopyFiles.exe") + "\" " + arguments)
+            {
+                WorkingDirectory = folder,
+                UseShellExecute = false,
+                RedirectStandardInput = true,
+                RedirectStandardOutput = true,
+            };
+            start.EnvironmentVariables["MONO_IOMAP"] = "all";
+            return Process.Start(start);
+        }
+
+        static void Run(string program, string arguments)
+        {
+            using (Process process = Process.Start(new ProcessStartInfo(program, arguments) { UseShellExecute = false }))
+                process.WaitForExit();
+        }
+
+        [Fact]
+        public void CopiesFilesNewerThanTheStartDateAndLogsTheirMD5()
+        {
+            string folder = Gui.NewFolder(), source = Path.Combine(folder, "source"), target = Path.Combine(folder, "target");
+            Directory.CreateDirectory(Path.Combine(source, "sub"));
+            File.WriteAllText(Path.Combine(source, "old.txt"), "old");
+            File.SetLastWriteTime(Path.Combine(source, "old.txt"), new DateTime(2020, 1, 1));
+            File.WriteAllText(Path.Combine(source, "sub", "new.txt"), "new");
+            File.SetLastWriteTime(Path.Combine(source, "sub", "new.txt"), new DateTime(2024, 6, 1));
+
+            using (Process process = Start(folder, source + " " + target + " -md5 -startdate:2023-01-01"))
+            {
+                // The user presses OK in Search Patterns.
+                Run("timeout", "30 xdotool search --sync --name \"Search Patterns\" sleep 1 mousemove --window %1 166 302 click 1");
+                Assert.True(process.WaitForExit(30000), "CopyFiles did not end");
+                Assert.Equal(0, process.ExitCode);
+            }
+
+            string copied = Path.Combine(target, source.TrimStart('/'));
+            Assert.Equal("new", File.ReadAllText(Path.Combine(copied, "sub", "new.txt")));
+            Assert.False(File.Exists(Path.Combine(copied, "old.txt")));
+            Assert.Equal(new[] { "\"PATH\",\"MD5\"", "\"" + source.Replace('/', '\\') + "\\sub\\new.txt\",\"22af645d1859cb5ca6da0c484f1f37ea\"" },
+                File.ReadAllLines(Path.Combine(target, "Hashes.log")));
+        }
+
+        [Fact]
+        public void MissingTargetPrintsTheSyntaxAndWaitsForAKey()
+        {
+            using (Process process = Start(Gui.NewFolder(), "onlyone"))
+            {
+                process.StandardInput.Write("x");
+                process.StandardInput.Close();
+                string output = process.StandardOutput.ReadToEnd();
+                Assert.True(process.WaitForExit(30000));
+                Assert.StartsWith("Syntax: copyfiles <source path> <destination path>", output);
+                Assert.EndsWith("< press any key >", output);
+            }
+        }
+    }
+}
