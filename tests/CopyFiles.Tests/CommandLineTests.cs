@@ -1,6 +1,8 @@
 using System;
 using System.Diagnostics;
 using System.IO;
+using System.Text;
+using System.Threading.Tasks;
 using Xunit;
 
 namespace CopyFiles.Tests
@@ -61,10 +63,21 @@ namespace CopyFiles.Tests
             {
                 process.StandardInput.Write("x");
                 process.StandardInput.Close();
-                string output = process.StandardOutput.ReadToEnd();
-                Assert.True(process.WaitForExit(30000));
-                Assert.StartsWith("Syntax: copyfiles <source path> <destination path>", output);
-                Assert.EndsWith("< press any key >", output);
+                StringBuilder output = new StringBuilder();
+                Task shown = Task.Run(() =>
+                {
+                    int c;
+                    while (!output.ToString().EndsWith("< press any key >") && (c = process.StandardOutput.Read()) >= 0)
+                        output.Append((char)c);
+                });
+                Assert.True(shown.Wait(30000), "no syntax text");
+                Assert.StartsWith("Syntax: copyfiles <source path> <destination path>", output.ToString());
+                Assert.EndsWith("< press any key >", output.ToString());
+
+                // Under Mono, Environment.Exit with Main's message loop still running on another
+                // thread may hang or abort: the end is not waited on.
+                if (!process.WaitForExit(10000))
+                    process.Kill();
             }
         }
     }

@@ -60,6 +60,8 @@ namespace CopyFiles.Tests
                     Form dialog = Application.OpenForms.OfType<ExtensionsForm>().FirstOrDefault(f => f.Visible);
                     if (dialog != null)
                     {
+                        // As a person would, once it has shown its patterns.
+                        Thread.Sleep(300);
                         dialog.Invoke(new MethodInvoker(() => ((Button)dialog.Controls["okButton"]).PerformClick()));
                         return;
                     }
