@@ -1,5 +1,6 @@
 using System;
 using System.IO;
+using System.Linq;
 using System.Windows.Forms;
 using CopyFiles;
 using Xunit;
@@ -35,6 +36,21 @@ namespace CopyFiles.Tests
                 Assert.Equal(".MD5", Find(form, "includeFilterTextBox").Text);
                 Assert.True(((CheckBox)Find(form, "md5MatchingCheckBox")).Checked);
                 Assert.True(((CheckBox)Find(form, "md5CheckBox")).Checked);
+            }
+        }
+
+        [Fact]
+        public void SelectedSourcesAreRemoved()
+        {
+            using (MainForm form = new MainForm())
+            {
+                form.Show();
+                ListBox sources = (ListBox)Find(form, "sourcesListBox");
+                sources.Items.AddRange(new object[] { "/a", "/b", "/c" });
+                sources.SetSelected(0, true);
+                sources.SetSelected(2, true);
+                ((Button)Find(form, "removeSelectedSourcesButton")).PerformClick();
+                Assert.Equal(new object[] { "/b" }, sources.Items.Cast<object>());
             }
         }
 
