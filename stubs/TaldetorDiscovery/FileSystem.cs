@@ -64,9 +64,9 @@ namespace TaldetorDiscovery
 
             public WIN32_FIND_DATA(string path)
             {
-                fullName = Path.toWindows(path).TrimEnd('\\');
-                if (fullName.Length < path.Length && Path.GetRootLength(path) == path.Length)
-                    fullName = Path.toWindows(path);
+                fullName = Path.toWindows(path);
+                if (fullName.Length > Path.GetRootLength(fullName))
+                    fullName = fullName.TrimEnd('\\');
                 attributes = 0;
                 size = 0;
                 string native = Path.toNative(fullName);
