@@ -19,11 +19,7 @@ namespace TaldetorDiscovery
         [Flags]
         public enum FileAttributes : uint
         {
-            ReadOnly = 0x1,
-            Hidden = 0x2,
-            System = 0x4,
             Directory = 0x10,
-            Archive = 0x20,
             Normal = 0x80,
         }
 
