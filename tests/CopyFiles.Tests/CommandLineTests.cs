@@ -35,11 +35,8 @@ namespace CopyFiles.Tests
         public void CopiesFilesNewerThanTheStartDateAndLogsTheirMD5()
         {
             string folder = Gui.NewFolder(), source = Path.Combine(folder, "source"), target = Path.Combine(folder, "target");
-            Directory.CreateDirectory(Path.Combine(source, "sub"));
-            File.WriteAllText(Path.Combine(source, "old.txt"), "old");
-            File.SetLastWriteTime(Path.Combine(source, "old.txt"), new DateTime(2020, 1, 1));
-            File.WriteAllText(Path.Combine(source, "sub", "new.txt"), "new");
-            File.SetLastWriteTime(Path.Combine(source, "sub", "new.txt"), new DateTime(2024, 6, 1));
+            Gui.Write(source, "old.txt", "old", new DateTime(2020, 1, 1));
+            Gui.Write(source, "sub/new.txt", "new", new DateTime(2024, 6, 1));
 
             using (Process process = Start(folder, source + " " + target + " -md5 -startdate:2023-01-01"))
             {

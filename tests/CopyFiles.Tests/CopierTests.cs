@@ -9,24 +9,15 @@ namespace CopyFiles.Tests
 {
     public class CopierTests
     {
-        static string Write(string folder, string name, string text, DateTime written)
-        {
-            string path = Path.Combine(folder, name);
-            Directory.CreateDirectory(Path.GetDirectoryName(path));
-            File.WriteAllText(path, text);
-            File.SetLastWriteTime(path, written);
-            return path;
-        }
-
         [Fact]
         public void CountOnlyRunCountsFoundAndExcludedFilesWithoutCopying()
         {
             string source = Gui.NewFolder(), target = Gui.NewFolder();
             DateTime inRange = new DateTime(2001, 6, 1), outOfRange = new DateTime(2010, 6, 1);
-            Write(source, "a.txt", "12345", inRange);
-            Write(source, "sub/b.txt", "12", outOfRange);
-            Write(source, "c.tmp", "1", inRange);
-            Write(source, "d.doc", "1", inRange);
+            Gui.Write(source, "a.txt", "12345", inRange);
+            Gui.Write(source, "sub/b.txt", "12", outOfRange);
+            Gui.Write(source, "c.tmp", "1", inRange);
+            Gui.Write(source, "d.doc", "1", inRange);
             ExtensionsForm.folder = Gui.NewFolder();
             File.WriteAllLines(Path.Combine(ExtensionsForm.folder, "search_patterns.txt"), new[] { "*.txt", "*.tmp" });
 

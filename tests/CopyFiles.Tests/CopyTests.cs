@@ -26,10 +26,7 @@ namespace CopyFiles.Tests
 
         void Write(string name, string text)
         {
-            string path = Path.Combine(source, name);
-            Directory.CreateDirectory(Path.GetDirectoryName(path));
-            File.WriteAllText(path, text);
-            File.SetLastWriteTime(path, written);
+            Gui.Write(source, name, text, written);
         }
 
         /// <summary>

@@ -49,6 +49,18 @@ namespace CopyFiles.Tests
         }
 
         /// <summary>
+        /// Writes a file, its folders first, with the last-write time given.
+        /// </summary>
+        public static string Write(string folder, string name, string text, DateTime written)
+        {
+            string path = Path.Combine(folder, name);
+            Directory.CreateDirectory(Path.GetDirectoryName(path));
+            File.WriteAllText(path, text);
+            File.SetLastWriteTime(path, written);
+            return path;
+        }
+
+        /// <summary>
         /// Runs the copy as the window does and presses OK in Search Patterns when it opens.
         /// </summary>
         public static void Copy(Copier.operationTracker tracker)
