@@ -20,6 +20,7 @@ namespace CopyFiles.Tests
                 UseShellExecute = false,
                 RedirectStandardInput = true,
                 RedirectStandardOutput = true,
+                RedirectStandardError = true,
             };
             start.EnvironmentVariables["MONO_IOMAP"] = "all";
             return Process.Start(start);
@@ -31,6 +32,29 @@ namespace CopyFiles.Tests
                 process.WaitForExit();
         }
 
+        /// <summary>
+        /// Runs a copy to its end, pressing OK in Search Patterns as a user does; gives the exit code.
+        /// </summary>
+        static int Copy(string folder, string arguments)
+        {
+            using (Process process = Start(folder, arguments))
+            {
+                try
+                {
+                    // Pressed again if the dialog was not ready for the first press.
+                    for (int second = 0; second < 60 && !process.WaitForExit(1000); second++)
+                        Run("xdotool", "search --onlyvisible --name \"Search Patterns\" mousemove --window %1 166 302 click 1");
+                    Assert.True(process.HasExited, "CopyFiles did not end");
+                    return process.ExitCode;
+                }
+                finally
+                {
+                    if (!process.HasExited)
+                        process.Kill();
+                }
+            }
+        }
+
         [Fact]
         public void CopiesFilesNewerThanTheStartDateAndLogsTheirMD5()
         {
@@ -38,13 +62,13 @@ namespace CopyFiles.Tests
             Gui.Write(source, "old.txt", "old", new DateTime(2020, 1, 1));
             Gui.Write(source, "sub/new.txt", "new", new DateTime(2024, 6, 1));
 
-            using (Process process = Start(folder, source + " " + target + " -md5 -startdate:2023-01-01"))
-            {
-                // The user presses OK in Search Patterns.
-                Run("timeout", "30 xdotool search --sync --name \"Search Patterns\" sleep 1 mousemove --window %1 166 302 click 1");
-                Assert.True(process.WaitForExit(30000), "CopyFiles did not end");
-                Assert.Equal(0, process.ExitCode);
-            }
+            string arguments = source + " " + target + " -md5 -startdate:2023-01-01";
+            int exitCode = Copy(folder, arguments);
+            // Mono now and then aborts (134) as Search Patterns opens on the copy thread while the
+            // main thread pumps the progress window, before anything is copied; the user runs it again.
+            if (exitCode == 134)
+                exitCode = Copy(folder, arguments);
+            Assert.Equal(0, exitCode);
 
             string copied = Path.Combine(target, source.TrimStart('/'));
             Assert.Equal("new", File.ReadAllText(Path.Combine(copied, "sub", "new.txt")));

@@ -35,7 +35,7 @@ namespace CopyFiles.Tests
                     thread.IsBackground = true;
                     thread.SetApartmentState(ApartmentState.STA);
                     thread.Start();
-                    shown.WaitOne();
+                    Assert.True(shown.WaitOne(30000), "the owner window did not open");
                 }
                 return owner;
             }
@@ -65,11 +65,14 @@ namespace CopyFiles.Tests
         /// </summary>
         public static void Copy(Copier.operationTracker tracker)
         {
+            // The owner window first: its thread starts Windows Forms, which the user then asks
+            // on that thread for the open dialog.
+            Form parent = Owner;
             Thread user = new Thread(() =>
             {
                 while (true)
                 {
-                    Form dialog = Application.OpenForms.OfType<ExtensionsForm>().FirstOrDefault(f => f.Visible);
+                    Form dialog = (Form)parent.Invoke(new Func<Form>(() => Application.OpenForms.OfType<ExtensionsForm>().FirstOrDefault(f => f.Visible)));
                     if (dialog != null)
                     {
                         // As a person would, once it has shown its patterns.
@@ -82,7 +85,7 @@ namespace CopyFiles.Tests
             });
             user.IsBackground = true;
             user.Start();
-            Copier.copyFiles(tracker, Owner);
+            Copier.copyFiles(tracker, parent);
             Assert.True(user.Join(5000), "Search Patterns was not shown");
         }
     }
