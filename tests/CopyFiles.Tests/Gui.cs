@@ -51,13 +51,12 @@ namespace CopyFiles.Tests
         /// <summary>
         /// Writes a file, its folders first, with the last-write time given.
         /// </summary>
-        public static string Write(string folder, string name, string text, DateTime written)
+        public static void Write(string folder, string name, string text, DateTime written)
         {
             string path = Path.Combine(folder, name);
             Directory.CreateDirectory(Path.GetDirectoryName(path));
             File.WriteAllText(path, text);
             File.SetLastWriteTime(path, written);
-            return path;
         }
 
         /// <summary>
