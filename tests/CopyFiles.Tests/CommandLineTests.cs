@@ -33,18 +33,22 @@ namespace CopyFiles.Tests
         }
 
         /// <summary>
-        /// Runs a copy to its end, pressing OK in Search Patterns as a user does; gives the exit code.
+        /// Runs a copy to its end, pressing OK in Search Patterns as a user does; gives the exit code
+        /// and what the program wrote to standard error.
         /// </summary>
-        static int Copy(string folder, string arguments)
+        static int Copy(string folder, string arguments, out string errors)
         {
             using (Process process = Start(folder, arguments))
             {
                 try
                 {
+                    Task<string> output = process.StandardOutput.ReadToEndAsync(), error = process.StandardError.ReadToEndAsync();
                     // Pressed again if the dialog was not ready for the first press.
                     for (int second = 0; second < 60 && !process.WaitForExit(1000); second++)
                         Run("xdotool", "search --onlyvisible --name \"Search Patterns\" mousemove --window %1 166 302 click 1");
                     Assert.True(process.HasExited, "CopyFiles did not end");
+                    Assert.True(Task.WaitAll(new Task[] { output, error }, 10000), "CopyFiles' output did not end");
+                    errors = error.Result;
                     return process.ExitCode;
                 }
                 finally
@@ -62,13 +66,23 @@ namespace CopyFiles.Tests
             Gui.Write(source, "old.txt", "old", new DateTime(2020, 1, 1));
             Gui.Write(source, "sub/new.txt", "new", new DateTime(2024, 6, 1));
 
-            string arguments = source + " " + target + " -md5 -startdate:2023-01-01";
-            int exitCode = Copy(folder, arguments);
-            // Mono now and then aborts (134) as Search Patterns opens on the copy thread while the
-            // main thread pumps the progress window, before anything is copied; the user runs it again.
-            if (exitCode == 134)
-                exitCode = Copy(folder, arguments);
-            Assert.Equal(0, exitCode);
+            string arguments = source + " " + target + " -md5 -startdate:2023-01-01", errors;
+            int exitCode;
+            // Mono's Windows Forms now and then spoils a run on its own, and the user clears the
+            // target and runs it again: it aborts (134, SIGSEGV in libX11) as Search Patterns opens
+            // or at exit; its X11 driver throws on the program's second message loop thread, which
+            // Main rethrows at its end (1); or the run ends as canceled with nothing copied (0, no
+            // target), the progress window's Cancel button having read as disabled while Search
+            // Patterns held that window disabled.
+            int run = 0;
+            do
+            {
+                if (Directory.Exists(target))
+                    Directory.Delete(target, true);
+                exitCode = Copy(folder, arguments, out errors);
+            }
+            while (++run < 3 && (exitCode == 134 || exitCode == 1 && errors.Contains("System.Windows.Forms.XplatUIX11") || exitCode == 0 && !Directory.Exists(target)));
+            Assert.True(exitCode == 0, "exit code " + exitCode + ": " + errors);
 
             string copied = Path.Combine(target, source.TrimStart('/'));
             Assert.Equal("new", File.ReadAllText(Path.Combine(copied, "sub", "new.txt")));
