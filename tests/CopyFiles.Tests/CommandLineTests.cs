@@ -42,6 +42,7 @@ namespace CopyFiles.Tests
             {
                 try
                 {
+                    // Both pipes are drained as the program runs, so that it never blocks on a full one.
                     Task<string> output = process.StandardOutput.ReadToEndAsync(), error = process.StandardError.ReadToEndAsync();
                     // Pressed again if the dialog was not ready for the first press.
                     for (int second = 0; second < 60 && !process.WaitForExit(1000); second++)
@@ -66,7 +67,8 @@ namespace CopyFiles.Tests
             Gui.Write(source, "old.txt", "old", new DateTime(2020, 1, 1));
             Gui.Write(source, "sub/new.txt", "new", new DateTime(2024, 6, 1));
 
-            string arguments = source + " " + target + " -md5 -startdate:2023-01-01", errors;
+            string arguments = source + " " + target + " -md5 -startdate:2023-01-01";
+            string errors;
             int exitCode;
             // Mono's Windows Forms now and then spoils a run on its own, and the user clears the
             // target and runs it again: it aborts (134, SIGSEGV in libX11) as Search Patterns opens
