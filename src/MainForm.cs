@@ -838,8 +838,9 @@ public class MainForm : Form
         // leaves it checked.
         md5CheckBox.Checked = md5MatchingCheckBox.Checked | md5CheckBox.Checked;
         md5CheckBox.Enabled = !md5MatchingCheckBox.Checked;
-        // In matching mode the box shows ".MD5" instead of the pattern list.
-        configureButton.Enabled = !md5MatchingCheckBox.Checked;
+        // Configure stays enabled: in matching mode it picks the hash list file. The box then
+        // shows ".MD5" instead of the pattern list.
+        configureButton.Enabled = true;
         if (!md5MatchingCheckBox.Checked)
         { 
                 includeFilterTextBox.Text = string.Join(" ", patterns);

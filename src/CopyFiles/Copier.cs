@@ -229,6 +229,9 @@ namespace CopyFiles
                         if (string.IsNullOrEmpty(logPath))
                             logPath = targetPath;
 
+                        if (string.IsNullOrEmpty(logPath))
+                            logPath = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location);
+
                         Directory.CreateDirectory(logPath.TrimEnd(new char[] { '\\' }));
                         hashWriter = new StreamWriter(logPath.TrimEnd(new char[] { '\\' }) + "\\Hashes.log", true);
 
@@ -480,7 +483,7 @@ namespace CopyFiles
                     try
                     {
                         tracker.workset = workset;
-                        TextReader sourceFiles;
+                        TextReader sourceFiles = null;
 
                         try
                         {
@@ -505,6 +508,9 @@ namespace CopyFiles
                                 tracker.status = "Reading file list";
                                 
                                 currentFilter = sourceFiles.ReadLine();
+                                // An empty list file has no line at all.
+                                if (currentFilter == null)
+                                    break;
 
                                 tracker.checkCanceled();
 
@@ -516,7 +522,7 @@ namespace CopyFiles
 
                                 // "src>>name" copies one file to an explicit name. A relative name
                                 // goes under the target, and a separator at index 0 falls through
-                                // to the other cases.
+                                // to the plain path case.
                                 if (currentFilter.Contains(">>"))
                                 {
                                     int separator = currentFilter.IndexOf(">>");
@@ -524,17 +530,17 @@ namespace CopyFiles
                                     {
                                         string rename = currentFilter.Substring(separator + 2);
                                         currentFilter = currentFilter.Substring(0, separator);
-                                        queueCopyFile(null, currentFilter, (Path.IsPathRooted(rename)
+                                        queueCopyFile(null, currentFilter, tracker.targetPath,
+                                                    tracker.useDateFilter, tracker.startDate, tracker.endDate, tracker, (Path.IsPathRooted(rename)
                                                     ? rename
-                                                    : tracker.targetPath.TrimEnd(new char[] { '\\' }) + '\\' + rename),
-                                                    tracker.useDateFilter, tracker.startDate, tracker.endDate, tracker);
+                                                    : tracker.targetPath.TrimEnd(new char[] { '\\' }) + '\\' + rename));
                                         continue;
                                     }
                                 }
                                 else if (currentFilter.Contains("|") || currentFilter.Contains(">"))
                                 {
                                     // Text after " -> " or " > " is dropped, so only the source
-                                    // part is kept.
+                                    // part is kept, and a line without '|' goes on as a plain path.
                                     int separator = currentFilter.IndexOf(" -> ");
                                     if (separator > 0)
                                     {
@@ -555,8 +561,7 @@ namespace CopyFiles
                                         string[] pathAndSearchPatterns = currentFilter.Split(new char[] { '|' });
 
                                         currentFilter = pathAndSearchPatterns[0];
-                                        // A missing folder is only logged, and the line then falls
-                                        // through to the cancel check and the next line.
+                                        // A missing folder is only logged, and the line is done.
                                         if (Directory.Exists(currentFilter))
                                         {
                                             copyFiles(null, pathAndSearchPatterns, tracker.targetPath, tracker.useDateFilter, tracker.startDate, tracker.endDate, tracker);
@@ -565,10 +570,11 @@ namespace CopyFiles
                                         else
                                         {
                                             tracker.threadSafeLogLine("Source folder Not Found: " + currentFilter);
+                                            continue;
                                         }
                                     }
                                 }
-                                else
+                                if (!currentFilter.Contains("|"))
                                 {
                                     dir = FileSystem.Win32FindData.TryGet(currentFilter);
                                     if (dir != null && dir.IsDirectory)
@@ -585,8 +591,6 @@ namespace CopyFiles
 
                                 tracker.checkCanceled();
                             } while (sourceFiles.Peek() != -1);
-
-                            sourceFiles.Close();
                         }
                         catch (IOException ioe)
                         {
@@ -595,6 +599,11 @@ namespace CopyFiles
                         catch (Exception e)
                         {
                             throw new Exception("Unexpected Error (" + currentFilter + ") :" + e.ToString(), e);
+                        }
+                        finally
+                        {
+                            if (sourceFiles != null)
+                                sourceFiles.Close();
                         }
                     }
                     finally
@@ -631,7 +640,7 @@ namespace CopyFiles
         /// The counter goes up before queuing and down in finally, so it stays balanced even when
         /// the item throws.
         /// </summary>
-        private static WorkSet.workItemTracker queueCopyFile(FileSystem.Win32FindData file, string sourceFileName, string targetPath, bool useDateFilter, DateTime startDate, DateTime endDate, operationTracker tracker)
+        private static WorkSet.workItemTracker queueCopyFile(FileSystem.Win32FindData file, string sourceFileName, string targetPath, bool useDateFilter, DateTime startDate, DateTime endDate, operationTracker tracker, string newName = null)
         {
             Interlocked.Increment(ref queuedItems);
             return tracker.workset.AddWorkItem((state) =>
@@ -650,7 +659,7 @@ namespace CopyFiles
 
                     }
                     else
-                        copyFile(file, sourceFileName, targetPath, tracker.useDateFilter, tracker.startDate, tracker.endDate, tracker);
+                        copyFile(file, sourceFileName, targetPath, tracker.useDateFilter, tracker.startDate, tracker.endDate, tracker, newName);
                 }
                 finally
                 {
@@ -659,7 +668,11 @@ namespace CopyFiles
             });
         }
 
-        private static void copyFile(FileSystem.Win32FindData file, string sourceFileName, string targetPath, bool useDateFilter, DateTime startDate, DateTime endDate, operationTracker tracker)
+        /// <summary>
+        /// newName, when given, is the full path of the copy, in place of the source's folders
+        /// under the target.
+        /// </summary>
+        private static void copyFile(FileSystem.Win32FindData file, string sourceFileName, string targetPath, bool useDateFilter, DateTime startDate, DateTime endDate, operationTracker tracker, string newName = null)
         {
             try
             {
@@ -693,7 +706,8 @@ namespace CopyFiles
                     // decides instead.
                     if (!tracker.md5Matching && !tracker.checkPatterns(tracker.patterns, info.FullName, 0))
                     {
-                        tracker.TryAdd(file, Copier.operationTracker.filters.pattern);
+                        // The file is already recorded and counted as found above.
+                        tracker.TryAdd(file ?? new FileSystem.Win32FindData(info), Copier.operationTracker.filters.pattern, true, true);
                         return;
                     }
 
@@ -768,6 +782,11 @@ namespace CopyFiles
                                    folderLevelToExcludeFromReplication, folders.Length - folderLevelToExcludeFromReplication);
                             }
                             directory =  FileSystem.Path.Combine(targetPath, directory);
+                            if (newName != null)
+                            {
+                                directory = FileSystem.Path.GetDirectoryName(newName);
+                                fileName = FileSystem.Path.GetFileName(newName);
+                            }
                             
                             FileSystem.WIN32_FIND_DATA targetData = FileSystem.WIN32_FIND_DATA.Empty;
 
@@ -818,7 +837,7 @@ namespace CopyFiles
                                         {
                                             if(renameCounter != 0)
                                             {
-                                                var fn = FileSystem.Path.GetFileName(targetFileName);
+                                                var fn = fileName;
                                                 targetFileName = FileSystem.Path.GetDirectoryName(targetFileName) + "\\" 
                                                          + Path.GetFileNameWithoutExtension(fn) 
                                                          + "_" + renameCounter + Path.GetExtension(fn);
@@ -838,17 +857,21 @@ namespace CopyFiles
                                         catch (Exception e)
                                         {
                                             renameCounter++;
-                                            // Existing-file errors are recognized by message text.
-                                            // With generateNewName the copy retries as name_1.ext,
+                                            // Existing-file errors are recognized by their error code
+                                            // (ERROR_FILE_EXISTS, ERROR_ALREADY_EXISTS). With
+                                            // generateNewName the copy retries as name_1.ext,
                                             // name_2.ext and so on; without it, the loop ends and
-                                            // the failed copy still reaches the lines below.
-                                            if (e.Message.Contains("Cannot create a file when that file already exists") ||
-                                                e.Message.Contains("The file exists"))
+                                            // the failed copy is rethrown below.
+                                            if (e is Win32Exception && (((Win32Exception)e).NativeErrorCode == 80 ||
+                                                ((Win32Exception)e).NativeErrorCode == 183))
                                                 error = e;
                                             else
                                                 throw;
                                         }
                                     } while(tracker.generateNewName && error != null);
+
+                                    if (error != null)
+                                        throw error;
 
                                     FileSystem.WIN32_FIND_DATA t = new FileSystem.WIN32_FIND_DATA(targetFileName);
 
@@ -1009,7 +1032,7 @@ namespace CopyFiles
         }
 
         /// <summary>
-        /// Wildcard match of a path against a pattern.
+        /// Wildcard match of a whole path against a pattern.
         /// </summary>
         /// <param name="values">path to test</param>
         /// <param name="pattern">wildcard filter</param>
@@ -1017,11 +1040,11 @@ namespace CopyFiles
         private static Boolean Like(String values, String pattern)
         {
             // Turn the pattern into regex pattern
-            String regexPattern = Regex.Escape(pattern)
+            String regexPattern = "^" + Regex.Escape(pattern)
                 // Add asterisk wildcard support
                 .Replace(@"\*", ".*")
                 // Add question mark wildcard support
-                .Replace(@"\?", ".+");
+                .Replace(@"\?", ".") + "$";
 
             // Case-insensitive regex matching
             return Regex.Match(values, regexPattern, RegexOptions.IgnoreCase).Success;

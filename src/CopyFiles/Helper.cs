@@ -26,13 +26,13 @@ namespace CopyFiles
                 int i1_pointer;
                 int i1_current_value;
                 int comparison;
-                int i1_item1_pointer;
+                long i1_item1_pointer;
                 byte[] item1;
 
                 i1_value_size = value.Length;
                 // Any trailing bytes shorter than one record are dropped. For example, a 100-byte
-                // stream with 16-byte values gives 6 keys.
-                i1_keys_count = (int)(i1_length / i1_value_size);
+                // stream with 16-byte values gives 6 keys, and the last index is 5.
+                i1_keys_count = (int)(i1_length / i1_value_size) - 1;
                 i1_pointer = 0;
                 item1 = new byte[i1_value_size];
                 
@@ -41,12 +41,12 @@ namespace CopyFiles
                 while (i1_pointer <= i1_keys_count)
                 {
                     i1_current_value = (i1_pointer + i1_keys_count) / 2;
-                    // The position is computed in int, so it is capped by int range before
-                    // widening to long.
-                    i1_item1_pointer = i1_current_value * i1_value_size;
+                    // The position is computed in long, so streams past 2 GB are read at the right
+                    // record.
+                    i1_item1_pointer = (long)i1_current_value * i1_value_size;
 
                     // Read from disk.
-                    stream.Position = (long)i1_item1_pointer;
+                    stream.Position = i1_item1_pointer;
                     stream.Read(item1, 0, i1_value_size);
 
                     // memcmp compares unsigned bytes, so the sort order of the records must be

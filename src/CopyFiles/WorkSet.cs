@@ -77,23 +77,29 @@ namespace CopyFiles
 
         private void Increment()
         {
-            // Reset happens before the increment so the event is never set while the count is
-            // positive on this path.
-            if (workItems == 0) workItemsSetEvent.Reset();
-            Interlocked.Increment(ref workItems);
+            // The count and the event change under one lock, so the event is set exactly when
+            // the count is zero, even when an item finishes while another is added.
+            lock (workItemsSetEvent)
+            {
+                if (workItems == 0) workItemsSetEvent.Reset();
+                Interlocked.Increment(ref workItems);
+            }
         }
 
         private void Decrement()
         {
-            if (Interlocked.Decrement(ref workItems) == 0) workItemsSetEvent.Set();
+            lock (workItemsSetEvent)
+                if (Interlocked.Decrement(ref workItems) == 0) workItemsSetEvent.Set();
         }
 
         /// <summary>
-        /// Disposing blocks until all queued work completes.
+        /// Disposing blocks until all queued work completes, then releases the wait event.
         /// </summary>
         public void Dispose()
         {
             Wait();
+            lock (workItemsSetEvent)
+                workItemsSetEvent.Close();
         }
     }
 }

@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Threading;
 using CopyFiles;
 using Xunit;
 
@@ -53,7 +54,9 @@ namespace CopyFiles.Tests
             Assert.True(tracker.checkPatterns(new[] { "C:\\data" }, "C:\\data\\x.bin"));
             Assert.False(tracker.checkPatterns(new[] { "C:\\data", "*.txt" }, "C:\\data\\x.bin"));
             Assert.True(tracker.checkPatterns(new string[0], "x.bin", 0));
-            Assert.True(tracker.checkPatterns(new[] { "*.TXT", "rep?rt*" }, " C:\\report1.bin ", 0));
+            Assert.True(tracker.checkPatterns(new[] { "*.TXT", "*rep?rt*" }, " C:\\report1.bin ", 0));
+            // The pattern must match the whole path.
+            Assert.False(tracker.checkPatterns(new[] { "*.txt" }, "C:\\a.txt.bak", 0));
             Assert.False(tracker.checkPatterns(new[] { "*.txt", "" }, "x.bin", 0));
 
             tracker.combinedExcludeFileExtension = "  .tmp   .Log ";
@@ -61,6 +64,20 @@ namespace CopyFiles.Tests
             Assert.Equal(".tmp .Log", tracker.combinedExcludeFileExtension);
             Assert.True(tracker.checkExtensions("a.LOG"));
             Assert.False(tracker.checkExtensions("a.tmp.txt"));
+        }
+
+        [Fact]
+        public void WorkSetWaitsForAnItemAddedAsTheLastOneFinishes()
+        {
+            WorkSet workset = new WorkSet();
+            for (int i = 0; i < 50000; i++)
+            {
+                bool done = false;
+                workset.AddWorkItem(state => { });
+                workset.AddWorkItem(state => { done = true; });
+                workset.Wait();
+                Assert.True(Volatile.Read(ref done), "Wait returned before the work was done, at run " + i);
+            }
         }
 
         [Fact]

@@ -100,12 +100,14 @@ namespace CopyFiles.Tests
             Write("docs/deep/e.txt", "epsilon");
             Write("docs/deep/f.bin", "phi");
             Write("g.dat", "g");
+            Write("n.txt", "nu");
             string list = Path.Combine(Gui.NewFolder(), "list.txt");
             File.WriteAllLines(list, new[]
             {
                 "\"" + Path.Combine(source, "a.txt") + "\"",
                 Path.Combine(source, "docs") + "|*.txt",
                 Path.Combine(source, "g.dat") + ">>elsewhere",
+                Path.Combine(source, "n.txt") + " -> a note",
             });
             Copier.operationTracker tracker = Tracker(list);
             Gui.Copy(tracker);
@@ -115,9 +117,10 @@ namespace CopyFiles.Tests
             Assert.True(File.Exists(Copied("docs/deep/e.txt")));
             Assert.False(File.Exists(Copied("docs/d.bin")));
             Assert.False(File.Exists(Copied("docs/deep/f.bin")));
-            Assert.True(File.Exists(Path.Combine(target, "elsewhere", source.TrimStart('/'), "g.dat")));
+            Assert.Equal("g", File.ReadAllText(Path.Combine(target, "elsewhere")));
+            Assert.Equal("nu", File.ReadAllText(Copied("n.txt")));
             Assert.False(File.Exists(Copied("sub/b.txt")));
-            Assert.Equal(4, tracker.filesCopied);
+            Assert.Equal(5, tracker.filesCopied);
         }
 
         [Fact]

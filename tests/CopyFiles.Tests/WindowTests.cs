@@ -36,6 +36,8 @@ namespace CopyFiles.Tests
                 Assert.Equal(".MD5", Find(form, "includeFilterTextBox").Text);
                 Assert.True(((CheckBox)Find(form, "md5MatchingCheckBox")).Checked);
                 Assert.True(((CheckBox)Find(form, "md5CheckBox")).Checked);
+                // Configure picks the hash list file.
+                Assert.True(Find(form, "configureButton").Enabled);
             }
         }
 
