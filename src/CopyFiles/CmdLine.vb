@@ -85,16 +85,22 @@ Module CmdLine
                 v = ParseValuesOnly(CmdLine)
                 System.Diagnostics.Debug.WriteLine("Begin For loop from 1 to " & UBound(v, 1))
                 For i = 1 To UBound(v, 1)
-                    NoParamCount = NoParamCount + 1
-                    System.Diagnostics.Debug.WriteLine("Increment NoParamCount to:" & NoParamCount)
                     ArgCount = ArgCount + 1
                     System.Diagnostics.Debug.WriteLine("Increment ArgCount to:" & ArgCount)
                     ReDim Preserve Args(ArgCount)
                     Dim k As Int32 = ArgCount
-                    ' Positional values get the names P1, P2, and so on. NoParamCount is shared by
-                    ' both positional blocks, so "a b x=1 c" gives P1=a, P2=b, x=1, P3=c.
-                    Args(k).Param = "P" & NoParamCount
-                    Args(k).Value = v(i)
+                    ' "-name" is an option with an empty value. Positional values get the names
+                    ' P1, P2, and so on. NoParamCount is shared by both positional blocks, so
+                    ' "a b x=1 c" gives P1=a, P2=b, x=1, P3=c.
+                    If v(i).StartsWith("-") Then
+                        Args(k).Param = Mid(v(i), 2)
+                        Args(k).Value = ""
+                    Else
+                        NoParamCount = NoParamCount + 1
+                        System.Diagnostics.Debug.WriteLine("Increment NoParamCount to:" & NoParamCount)
+                        Args(k).Param = "P" & NoParamCount
+                        Args(k).Value = v(i)
+                    End If
                     System.Diagnostics.Debug.WriteLine("Write to Args:" & Args(k).Param & "," & Args(k).Value)
                 Next
                 System.Diagnostics.Debug.WriteLine("Exit Do")
@@ -163,14 +169,19 @@ Module CmdLine
                     v = ParseValuesOnly(TmpString)
                     System.Diagnostics.Debug.WriteLine("Begin For loop from 1 to " & UBound(v, 1))
                     For i = 1 To UBound(v, 1)
-                        NoParamCount = NoParamCount + 1
-                        System.Diagnostics.Debug.WriteLine("Increment NoParamCount to:" & NoParamCount)
                         ArgCount = ArgCount + 1
                         System.Diagnostics.Debug.WriteLine("Increment ArgCount to:" & ArgCount)
                         ReDim Preserve Args(ArgCount)
                         Dim k As Int32 = ArgCount
-                        Args(k).Param = "P" & NoParamCount
-                        Args(k).Value = v(i)
+                        If v(i).StartsWith("-") Then
+                            Args(k).Param = Mid(v(i), 2)
+                            Args(k).Value = ""
+                        Else
+                            NoParamCount = NoParamCount + 1
+                            System.Diagnostics.Debug.WriteLine("Increment NoParamCount to:" & NoParamCount)
+                            Args(k).Param = "P" & NoParamCount
+                            Args(k).Value = v(i)
+                        End If
                         System.Diagnostics.Debug.WriteLine("Write to Args:" & Args(k).Param & "," & Args(k).Value)
                     Next
 
@@ -295,9 +306,10 @@ Module CmdLine
             If ValueEndPos = 0 Then
                 Dim v() As String
                 ' Split with no delimiter splits on single spaces. A run of spaces yields empty
-                ' elements, and these are stored as values too.
+                ' elements, which are skipped.
                 v = Split(CmdLine)
                 For i = 0 To UBound(v, 1)
+                    If v(i) = "" Then Continue For
                     ArgCount = ArgCount + 1
                     ReDim Preserve Args(ArgCount)
                     Args(ArgCount) = v(i)
@@ -313,6 +325,7 @@ Module CmdLine
                 Dim v() As String
                 v = Split(WorkString)
                 For i = 0 To UBound(v, 1)
+                    If v(i) = "" Then Continue For
                     ArgCount = ArgCount + 1
                     ReDim Preserve Args(ArgCount)
                     Args(ArgCount) = v(i)
@@ -330,6 +343,7 @@ Module CmdLine
                 Dim v() As String
                 v = Split(CmdLine)
                 For i = 0 To UBound(v, 1)
+                    If v(i) = "" Then Continue For
                     ArgCount = ArgCount + 1
                     ReDim Preserve Args(ArgCount)
                     Args(ArgCount) = v(i)

@@ -199,6 +199,7 @@ Module CopyFiles
             Dim sTarget As String
             sTarget = OutputDir & sFileName
             sSuffix = ""
+            bSuccess = False
 
             ' Insert the timestamp before the filename extension,
             ' found by searching for the last period
@@ -208,9 +209,9 @@ Module CopyFiles
                 ' different stamps. "report.txt" becomes "report.<yyMMdd_HHmm>.txt".
                 sDateText = "." & Format(Now, "yyMMdd_HHmm")
                 iSuffixStart = 0
-                ' Finds the last period in the whole target path. If there is none, the stamp is
-                ' appended to the end.
-                i = InStr(sTarget, ".")
+                ' Finds the last period in the file name, after the output directory. If there is
+                ' none, the stamp is appended to the end.
+                i = InStr(Len(OutputDir) + 1, sTarget, ".")
                 Do While i > 0
                     iSuffixStart = i
                     i = InStr(i + 1, sTarget, ".")

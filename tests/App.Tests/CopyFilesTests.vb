@@ -56,6 +56,13 @@ Namespace CopyFiles.Tests
             Run("""in\a.txt"" out TIMESTAMP=TRUE", iExitCode)
             Dim sName As String = Assert.Single(OutFiles())
             Assert.Matches("^a\.\d{6}_\d{4}\.txt$", sName)
+
+            ' A name without extension gets the stamp at its end, not in a folder with a period.
+            File.WriteAllText(Path.Combine(m_sWorkDir, "in", "noext"), "n")
+            Directory.CreateDirectory(Path.Combine(m_sWorkDir, "out.d"))
+            Run("""in\noext"" out.d TIMESTAMP=TRUE", iExitCode)
+            Assert.Equal(0, iExitCode)
+            Assert.Matches("^noext\.\d{6}_\d{4}$", Path.GetFileName(Assert.Single(Directory.GetFiles(Path.Combine(m_sWorkDir, "out.d")))))
         End Sub
 
         <Fact>
@@ -98,6 +105,7 @@ Namespace CopyFiles.Tests
             Assert.Equal({"P1|in", "last|"}, Pairs("in last="))
             Assert.Equal({"a|1"}, Pairs("a=1 =2 b=3"))
             Assert.Empty(Pairs("   "))
+            Assert.Equal({"P1|a", "flag|", "P2|b", "x|1", "last|"}, Pairs("a   -flag b x=1 -last"))
         End Sub
 
         <Fact>
