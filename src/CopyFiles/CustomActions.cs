@@ -227,11 +227,10 @@ namespace CopyFiles
         }
 
         /// <summary>
-        /// Parses "key=value;key=value" text. A pair is kept only when it splits into exactly two
-        /// parts on '=', so a value that itself contains '=' is dropped without notice. A repeated
-        /// key keeps its last value. Null or empty input gives an empty dictionary, and then the
-        /// indexer reads in CopyFilesAction throw KeyNotFoundException, which the catch turns into
-        /// Failure.
+        /// Parses "key=value;key=value" text. A pair is split at its first '=', so a value may
+        /// itself contain '='; a pair without '=' is dropped. A repeated key keeps its last value.
+        /// Null or empty input gives an empty dictionary, and then the indexer reads in
+        /// CopyFilesAction throw KeyNotFoundException, which the catch turns into Failure.
         /// </summary>
         static Dictionary<string, string> ReadParameters(string customActionData)
         {
@@ -242,7 +241,7 @@ namespace CopyFiles
                 {
                     // A value cannot carry ';' either, because the outer split has already cut it
                     // there.
-                    var keyValue = pair.Split('=');
+                    var keyValue = pair.Split(new[] { '=' }, 2);
                     if (keyValue.Length == 2)
                     {
                         var key = keyValue[0].Trim();

@@ -84,10 +84,10 @@ namespace CopyFiles.Tests
             Assert.Contains("Failure: HTTPS proxy configuration must be 270 characters or less in length", log.ToString());
             Assert.False(File.Exists(Path.Combine(Folder("boot"), "disable_updates.cfg")));
 
-            // Files already in place are left there; a pair with two '=' is dropped.
+            // Files already in place are left there; a value may hold '='.
             PutConfigFiles();
             Assert.Equal(ActionResult.Success, CopyFilesAction("DESIRED_GROUP=a=b;HTTPSPROXY=" + new string('p', 270) + ";DISABLE-UPDATES=False"));
-            Assert.False(File.Exists(Path.Combine(Folder("boot"), "desired_group.cfg")));
+            Assert.Equal("{\"desired_group\": \"a=b\"}", Read("boot", "desired_group.cfg"));
             Assert.Equal("{\"https\": \"" + new string('p', 270) + "\"}", Read("boot", "proxy.config"));
             Assert.False(File.Exists(Path.Combine(Folder("boot"), "disable_updates.cfg")));
         }
