@@ -862,8 +862,7 @@ namespace CopyFiles
                                             // generateNewName the copy retries as name_1.ext,
                                             // name_2.ext and so on; without it, the loop ends and
                                             // the failed copy is rethrown below.
-                                            if (e is Win32Exception && (((Win32Exception)e).NativeErrorCode == 80 ||
-                                                ((Win32Exception)e).NativeErrorCode == 183))
+                                            if (e is Win32Exception win32 && (win32.NativeErrorCode == 80 || win32.NativeErrorCode == 183))
                                                 error = e;
                                             else
                                                 throw;
