@@ -19,52 +19,52 @@ namespace CopyFiles
         public static int BinarySearch(Stream stream, byte[] value)
         {
             {
-                long i1_length = stream.Length;
+                long length = stream.Length;
 
-                int i1_value_size;
-                int i1_keys_count;
-                int i1_pointer;
-                int i1_current_value;
+                int recordSize;
+                int last;
+                int first;
+                int middle;
                 int comparison;
-                long i1_item1_pointer;
-                byte[] item1;
+                long position;
+                byte[] record;
 
-                i1_value_size = value.Length;
+                recordSize = value.Length;
                 // Any trailing bytes shorter than one record are dropped. For example, a 100-byte
                 // stream with 16-byte values gives 6 keys, and the last index is 5.
-                i1_keys_count = (int)(i1_length / i1_value_size) - 1;
-                i1_pointer = 0;
-                item1 = new byte[i1_value_size];
+                last = (int)(length / recordSize) - 1;
+                first = 0;
+                record = new byte[recordSize];
                 
 
                 // The range is inclusive at both ends.
-                while (i1_pointer <= i1_keys_count)
+                while (first <= last)
                 {
-                    i1_current_value = (i1_pointer + i1_keys_count) / 2;
+                    middle = (first + last) / 2;
                     // The position is computed in long, so streams past 2 GB are read at the right
                     // record.
-                    i1_item1_pointer = (long)i1_current_value * i1_value_size;
+                    position = (long)middle * recordSize;
 
                     // Read from disk.
-                    stream.Position = i1_item1_pointer;
-                    stream.Read(item1, 0, i1_value_size);
+                    stream.Position = position;
+                    stream.Read(record, 0, recordSize);
 
                     // memcmp compares unsigned bytes, so the sort order of the records must be
                     // unsigned and lexicographic to match.
-                    comparison = memcmp(value, item1, i1_value_size);
+                    comparison = memcmp(value, record, recordSize);
                     if (comparison == 0)
                     {
-                        return i1_current_value;
+                        return middle;
                     }
                     else if (comparison < 0)
                     {
                         // The value sorts before this record, so the search continues in the lower
                         // half.
-                        i1_keys_count = i1_current_value - 1;
+                        last = middle - 1;
                     }
                     else
                     {
-                        i1_pointer = i1_current_value + 1;
+                        first = middle + 1;
                     }
                 }
 
