@@ -88,20 +88,19 @@ Module CmdLine
                     ArgCount = ArgCount + 1
                     System.Diagnostics.Debug.WriteLine("Increment ArgCount to:" & ArgCount)
                     ReDim Preserve Args(ArgCount)
-                    Dim k As Int32 = ArgCount
                     ' "-name" is an option with an empty value. Positional values get the names
                     ' P1, P2, and so on. NoParamCount is shared by both positional blocks, so
                     ' "a b x=1 c" gives P1=a, P2=b, x=1, P3=c.
                     If v(i).StartsWith("-") Then
-                        Args(k).Param = Mid(v(i), 2)
-                        Args(k).Value = ""
+                        Args(ArgCount).Param = Mid(v(i), 2)
+                        Args(ArgCount).Value = ""
                     Else
                         NoParamCount = NoParamCount + 1
                         System.Diagnostics.Debug.WriteLine("Increment NoParamCount to:" & NoParamCount)
-                        Args(k).Param = "P" & NoParamCount
-                        Args(k).Value = v(i)
+                        Args(ArgCount).Param = "P" & NoParamCount
+                        Args(ArgCount).Value = v(i)
                     End If
-                    System.Diagnostics.Debug.WriteLine("Write to Args:" & Args(k).Param & "," & Args(k).Value)
+                    System.Diagnostics.Debug.WriteLine("Write to Args:" & Args(ArgCount).Param & "," & Args(ArgCount).Value)
                 Next
                 System.Diagnostics.Debug.WriteLine("Exit Do")
                 Exit Do
@@ -172,17 +171,16 @@ Module CmdLine
                         ArgCount = ArgCount + 1
                         System.Diagnostics.Debug.WriteLine("Increment ArgCount to:" & ArgCount)
                         ReDim Preserve Args(ArgCount)
-                        Dim k As Int32 = ArgCount
                         If v(i).StartsWith("-") Then
-                            Args(k).Param = Mid(v(i), 2)
-                            Args(k).Value = ""
+                            Args(ArgCount).Param = Mid(v(i), 2)
+                            Args(ArgCount).Value = ""
                         Else
                             NoParamCount = NoParamCount + 1
                             System.Diagnostics.Debug.WriteLine("Increment NoParamCount to:" & NoParamCount)
-                            Args(k).Param = "P" & NoParamCount
-                            Args(k).Value = v(i)
+                            Args(ArgCount).Param = "P" & NoParamCount
+                            Args(ArgCount).Value = v(i)
                         End If
-                        System.Diagnostics.Debug.WriteLine("Write to Args:" & Args(k).Param & "," & Args(k).Value)
+                        System.Diagnostics.Debug.WriteLine("Write to Args:" & Args(ArgCount).Param & "," & Args(ArgCount).Value)
                     Next
 
                 End If
@@ -207,10 +205,9 @@ Module CmdLine
                 ArgCount = ArgCount + 1
                 System.Diagnostics.Debug.WriteLine("Increment ArgCount to " & ArgCount)
                 ReDim Preserve Args(ArgCount)
-                Dim j As Int32 = ArgCount
-                Args(j).Param = Mid(CmdLine, 1, EqualPos - 1)
-                Args(j).Value = ""
-                System.Diagnostics.Debug.WriteLine("Write to Args:" & Args(j).Param & "," & Args(j).Value)
+                Args(ArgCount).Param = Mid(CmdLine, 1, EqualPos - 1)
+                Args(ArgCount).Value = ""
+                System.Diagnostics.Debug.WriteLine("Write to Args:" & Args(ArgCount).Param & "," & Args(ArgCount).Value)
                 System.Diagnostics.Debug.WriteLine("Exit Do")
                 Exit Do
             End If
@@ -256,12 +253,11 @@ Module CmdLine
             ArgCount = ArgCount + 1
             System.Diagnostics.Debug.WriteLine("Increment ArgCount to " & ArgCount)
             ReDim Preserve Args(ArgCount)
-            Dim n As Int32 = ArgCount
             ' EqualPos is still valid inside TmpString because both start at position 1 of the
             ' same text.
-            Args(n).Param = Mid(TmpString, 1, EqualPos - 1)
-            Args(n).Value = Mid(TmpString, EqualPos + 1)
-            System.Diagnostics.Debug.WriteLine("Write to Args:" & Args(n).Param & "," & Args(n).Value)
+            Args(ArgCount).Param = Mid(TmpString, 1, EqualPos - 1)
+            Args(ArgCount).Value = Mid(TmpString, EqualPos + 1)
+            System.Diagnostics.Debug.WriteLine("Write to Args:" & Args(ArgCount).Param & "," & Args(ArgCount).Value)
 
             System.Diagnostics.Debug.WriteLine("Loop")
 
@@ -414,9 +410,8 @@ Module CmdLine
                     For i = 1 To UBound(Arguments, 1) 'Write all args to parent array.
                         ArgCount = ArgCount + 1
                         ReDim Preserve Args(ArgCount)
-                        Dim j As Int32 = ArgCount
-                        Args(j).Param = Arguments(i).Param
-                        Args(j).Value = Arguments(i).Value
+                        Args(ArgCount).Param = Arguments(i).Param
+                        Args(ArgCount).Value = Arguments(i).Value
                     Next
 
                 End If
