@@ -567,7 +567,7 @@ public class MainForm : Form
 
                     combinedExcludeFileExtension = fileExtensionExclusionFilterEnabledCheckBox.Checked ? excludeFileExtensionsTextBox.Text : "",
 
-                    folderLevelToExcludeFromReplciation = controlFolderStructureReplicationCheckbox.Checked ? (int)folderStructureReplicationLevelNumericUpDown.Value : -1
+                    folderLevelToExcludeFromReplication = controlFolderStructureReplicationCheckbox.Checked ? (int)folderStructureReplicationLevelNumericUpDown.Value : -1
                 };
 
                 // The copy runs on a pool thread through the delegate's BeginInvoke, so this
@@ -677,7 +677,7 @@ public class MainForm : Form
             if (Directory.Exists(DroppedFiles[0]))
             {//directory
                 e.Effect = DragDropEffects.Copy;
-                targetPathTextBox.Text = ((string[])e.Data.GetData(DataFormats.FileDrop))[0];
+                targetPathTextBox.Text = DroppedFiles[0];
             }
         }
     }

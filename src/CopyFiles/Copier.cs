@@ -74,7 +74,7 @@ namespace CopyFiles
             /// Number of leading folders removed from the source directory before it is recreated
             /// under the target. For example, with 2, C\data\cases\a ends up as target\cases\a.
             /// </summary>
-            public int folderLevelToExcludeFromReplciation
+            public int folderLevelToExcludeFromReplication
             {
                 get { return _folderLevelToExcludeFromReplication; }
                 set { _folderLevelToExcludeFromReplication = value; } 
@@ -770,11 +770,11 @@ namespace CopyFiles
 
                             }
 
-                            if(tracker.folderLevelToExcludeFromReplciation > 0)
+                            if(tracker.folderLevelToExcludeFromReplication > 0)
                             {
                                 string[] folders = directory.Split(new char[] { '\\' }, StringSplitOptions.RemoveEmptyEntries);
 
-                                int folderLevelToExcludeFromReplication = Math.Min(tracker.folderLevelToExcludeFromReplciation, folders.Length);
+                                int folderLevelToExcludeFromReplication = Math.Min(tracker.folderLevelToExcludeFromReplication, folders.Length);
 
                                 // A leading double backslash is restored after the split, which
                                 // would otherwise have dropped it.
@@ -837,10 +837,9 @@ namespace CopyFiles
                                         {
                                             if(renameCounter != 0)
                                             {
-                                                var fn = fileName;
                                                 targetFileName = FileSystem.Path.GetDirectoryName(targetFileName) + "\\" 
-                                                         + Path.GetFileNameWithoutExtension(fn) 
-                                                         + "_" + renameCounter + Path.GetExtension(fn);
+                                                         + Path.GetFileNameWithoutExtension(fileName) 
+                                                         + "_" + renameCounter + Path.GetExtension(fileName);
                                             }
 
                                             // Fails if the target exists, so nothing is
@@ -966,9 +965,7 @@ namespace CopyFiles
             if (pathAndSearchPatterns == null || pathAndSearchPatterns.Length == 0)
                 return;
 
-            string filter = pathAndSearchPatterns[0];
-
-            currentFilter = filter.Trim(new char[] { ' '});
+            currentFilter = pathAndSearchPatterns[0].Trim(new char[] { ' '});
             if(currentFilter.StartsWith("\"") && currentFilter.EndsWith("\""))
                 currentFilter = currentFilter.Trim(new char[] { '"' } );
 
@@ -1110,10 +1107,10 @@ namespace CopyFiles
                 finally
                 {
                     if(md5hasher != null)
-                        ((IDisposable)md5hasher).Dispose();
+                        md5hasher.Dispose();
 
                     if(sha1hasher != null)
-                        ((IDisposable)sha1hasher).Dispose();
+                        sha1hasher.Dispose();
                 }
 
             }

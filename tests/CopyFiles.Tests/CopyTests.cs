@@ -127,7 +127,7 @@ namespace CopyFiles.Tests
         public void FolderReplicationBeyondLevelDropsLeadingFolders()
         {
             Copier.operationTracker tracker = Tracker();
-            tracker.folderLevelToExcludeFromReplciation = source.Split(new[] { '/' }, StringSplitOptions.RemoveEmptyEntries).Length;
+            tracker.folderLevelToExcludeFromReplication = source.Split(new[] { '/' }, StringSplitOptions.RemoveEmptyEntries).Length;
             Gui.Copy(tracker);
 
             Assert.Equal("alpha", File.ReadAllText(Path.Combine(target, "a.txt")));
