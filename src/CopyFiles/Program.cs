@@ -114,11 +114,9 @@ namespace CopyFiles
                     if (string.IsNullOrEmpty(tracker.logPath)) tracker.logPath = tracker.targetPath;
                     if (string.IsNullOrEmpty(tracker.logPath)) tracker.logPath = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location);
 
-                    Action farg = null;
                     using (ProgressForm copyProgressForm = new ProgressForm())
                     {
-                        farg = delegate () { Copier.copyFiles(tracker, copyProgressForm); };
-                        Action f = farg;
+                        Action f = delegate () { Copier.copyFiles(tracker, copyProgressForm); };
                         IAsyncResult caller = f.BeginInvoke(null, null);
                         copyProgressForm.updateFromTracker(tracker);
                         copyProgressForm.Show();
